@@ -129,7 +129,7 @@ Public Class MainWindow
             Dim processInfo As ProcessStartInfo = New ProcessStartInfo()
             processInfo.UseShellExecute = True
             processInfo.WorkingDirectory = System.Environment.CurrentDirectory
-            processInfo.FileName = Assembly.GetExecutingAssembly().Location
+            processInfo.FileName = Environment.ProcessPath
             processInfo.Verb = "runas"
 
             Try
