@@ -6,6 +6,7 @@ Public Class UpdateManagerTests
 
     ' Each test keeps its local_version.json in a folder of its own under the application data.
     Private ReadOnly appName As String = "UpdateManagerTests-" & Guid.NewGuid().ToString("N")
+    Private ReadOnly appFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), appName)
     Private ReadOnly manager As New MelderioUpdateManager.UpdateManager(appName)
 
     Private Const ThreeVersions As String =
@@ -15,14 +16,14 @@ Public Class UpdateManagerTests
         "{'VersionNumber':2,'FileList':[{'FileName':'c.zip','DownloadURL':'http://host/2/c.zip'}]}]}"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), appName), True)
+        Directory.Delete(appFolder, True)
     End Sub
 
     <Fact>
     Public Sub LocalVersionIsZeroUntilSavedThenTheSavedNumber()
         Assert.Equal(0, manager.GetLocalVersion())
         manager.SaveLocalVersion(7)
-        Assert.True(File.Exists(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), appName, "local_version.json")))
+        Assert.True(File.Exists(Path.Combine(appFolder, "local_version.json")))
         Assert.Equal(7, New MelderioUpdateManager.UpdateManager(appName).GetLocalVersion())
     End Sub
 
