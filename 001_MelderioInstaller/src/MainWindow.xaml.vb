@@ -1,12 +1,9 @@
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net.Http
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports System.Security.Principal
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Xml
 Imports System.Xml.Serialization
 Imports UpdateManager
 
