@@ -199,15 +199,15 @@ Public Class MainWindow
                             Case "UnZip"
 
                                 ' Datei herunterladen
-                                Dim downloadurl = System.IO.Path.Combine(installFolder.Text, file.FileName)
-                                Dim dresult = Await DownloadFileAsync(file.DownloadURL, downloadurl)
+                                Dim zipFilePath = System.IO.Path.Combine(installFolder.Text, file.FileName)
+                                Dim dresult = Await DownloadFileAsync(file.DownloadURL, zipFilePath)
 
                                 If dresult Then
                                     ' ZIP-Datei entpacken
                                     statusText.Text = $"Entpacke: {file.FileName}"
                                     AddLogEntry($"Entpacke: {file.FileName}")
                                     progressBar.Value += 1
-                                    UnzipFile(downloadurl, deststr)
+                                    UnzipFile(zipFilePath, deststr)
                                 Else
                                     statusText.Text = $"Fehler beim Herunterladen: {file.FileName}"
                                     AddLogEntry($"Fehler beim Herunterladen: {file.FileName}")
