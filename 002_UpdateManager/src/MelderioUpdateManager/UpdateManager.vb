@@ -78,8 +78,7 @@ Public Class UpdateManager
     Public Async Function GetOnlineUpdate(updateURL As String) As Task(Of C_Update)
         Try
             Dim jsonData = Await httpClient.GetStringAsync(updateURL)
-            Dim onlineUpdate = Newtonsoft.Json.JsonConvert.DeserializeObject(Of C_Update)(jsonData)
-            Return onlineUpdate
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of C_Update)(jsonData)
         Catch ex As Exception
             ' Returns Nothing on any failure, so callers must check before use.
             Return Nothing
